@@ -81,7 +81,6 @@ Public Class Backup
         Dim DataBase As String
         DataBase = sqlc.Database
         Dim Files(0) As String
-        sqlc.Close()
 
 
         sql = ""
