@@ -25,6 +25,7 @@ Module Program
         Next
 
         Dim backup As New SentBackup.Backup
+        IO.Directory.CreateDirectory(args(0))
         If backup.Respaldar(args(0), True, True) Then
             Console.WriteLine("Backup: " & IO.Path.Combine(args(0), "Ondanet_" & backup.FechaBackup() & ".ONDABCK.zip"))
         End If
