@@ -15,7 +15,7 @@ Namespace My
 
         <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
          Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ConnectionString), _
-         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=127.0.0.1,1433;Initial Catalog=SENT;User ID=sa;Password=sa")> _
+         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=127.0.0.1,1433;Initial Catalog=SENT")> _
         Public ReadOnly Property Conexion() As String
             Get
                 Return CType(Me("Conexion"), String)
