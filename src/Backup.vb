@@ -86,7 +86,7 @@ Public Class Backup
         sql = ""
 
 
-        sql = "USE NORTHWIND " & _
+        sql = "USE master " & _
         "RESTORE DATABASE @BASE " & _
        "FROM DISK = @RUTA " & _
        "WITH RESTART "
