@@ -196,7 +196,7 @@ Public Class Auditoria
             End With
 
         Catch ex As Exception
-
+            Throw
         Finally
 
         End Try

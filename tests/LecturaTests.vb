@@ -114,10 +114,13 @@ Public Class LecturaTests
     End Sub
 
     <Fact>
-    Public Sub EliminarBorraElCargo()
-        Sql("INSERT INTO CARGO (CODCARGO) VALUES (@p0), (@p1)", 91, 92)
+    Public Sub EliminarBorraElCargoOAvisaQueNoPudo()
+        Sql("INSERT INTO CARGO (CODCARGO) VALUES (@p0), (@p1) " & _
+            "CREATE TABLE PERSONAL (CODPERSONAL NUMERIC(10), CODCARGO NUMERIC(10) REFERENCES CARGO (CODCARGO)) " & _
+            "INSERT INTO PERSONAL (CODPERSONAL, CODCARGO) VALUES (@p2, @p1)", 91, 92, 1)
 
         auditoria.Eliminar(91, cmd)
+        Assert.Throws(Of SqlException)(Sub() auditoria.Eliminar(92, cmd))
 
         Assert.Equal({"92"}, Filas(Sql("SELECT CODCARGO FROM CARGO WHERE CODCARGO IN (@p0, @p1)", 91, 92)))
     End Sub
