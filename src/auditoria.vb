@@ -140,6 +140,7 @@ Public Class Auditoria
             MsgBox(ex.Message)
             Exit Sub
         Finally
+            If dr0 IsNot Nothing Then dr0.Close()
             ser.Cerrar(Me.sqlc)
         End Try
 
@@ -180,6 +181,7 @@ Public Class Auditoria
             MsgBox(ex.Message)
             Exit Sub
         Finally
+            If dr0 IsNot Nothing Then dr0.Close()
             ser.Cerrar(Me.sqlc)
         End Try
 
@@ -351,6 +353,7 @@ Public Class Auditoria
     Public Function DsRecorrerDescripcionTablas(ByVal fecha As String, ByVal codEmpresa As Long) As DataTable
         'limpiar la tabla
         dtDetalle.Rows.Clear()
+        dtDetalle.Columns.Clear()
 
         ser.Abrir(sqlc)
         sql = ""
@@ -408,6 +411,7 @@ Public Class Auditoria
     Public Function DsRecorrerDescripcionMovimientos(ByVal fecha As String, ByVal codEmpresa As Long) As DataTable
         'limpiar la tabla
         dtDetalle.Rows.Clear()
+        dtDetalle.Columns.Clear()
 
         ser.Abrir(sqlc)
         sql = ""
@@ -694,7 +698,11 @@ Public Class Auditoria
         cmd.Parameters.AddWithValue("@NIVEL", If(nivel, ""))
         cmd.Parameters.AddWithValue("@IP", If(ip, ""))
         cmd.Parameters.AddWithValue("@MAC", If(mac, ""))
-        cmd.ExecuteNonQuery()
+        Try
+            cmd.ExecuteNonQuery()
+        Finally
+            ser.Cerrar(cnn)
+        End Try
 
     End Sub
 
