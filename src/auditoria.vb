@@ -41,9 +41,9 @@ Public Class Auditoria
 
         usuario = funcion.Descripcion_Tabla("DESUSUARIO", "USUARIO", "CODUSUARIO", codUsuario, codEmpresa)
         Dim cnivel As String = funcion.Descripcion_Tabla("NIVELCUENTA", "USUARIO", "CODUSUARIO", codUsuario, codEmpresa)
-        If cnivel = CStr(1) Then
+        If cnivel = "1" Then
             nivel = "Administrador"
-        ElseIf cnivel = CStr(2) Then
+        ElseIf cnivel = "2" Then
             nivel = "Supervisor"
         Else
             nivel = "Operador"
@@ -72,9 +72,9 @@ Public Class Auditoria
 
         usuario = funcion.Descripcion_Tabla("DESUSUARIO", "USUARIO", "CODUSUARIO", codUsuario, codEmpresa)
         Dim cnivel As String = funcion.Descripcion_Tabla("NIVELCUENTA", "USUARIO", "CODUSUARIO", codUsuario, codEmpresa)
-        If cnivel = CStr(1) Then
+        If cnivel = "1" Then
             nivel = "Administrador"
-        ElseIf cnivel = CStr(2) Then
+        ElseIf cnivel = "2" Then
             nivel = "Supervisor"
         Else
             nivel = "Operador"
@@ -608,9 +608,9 @@ Public Class Auditoria
 
         usuario = funcion.Descripcion_Tabla("DESUSUARIO", "USUARIO", "CODUSUARIO", codUsuario, codEmpresa)
         Dim cnivel As String = funcion.Descripcion_Tabla("NIVELCUENTA", "USUARIO", "CODUSUARIO", codUsuario, codEmpresa)
-        If cnivel = CStr(1) Then
+        If cnivel = "1" Then
             nivel = "Administrador"
-        ElseIf cnivel = CStr(2) Then
+        ElseIf cnivel = "2" Then
             nivel = "Supervisor"
         Else
             nivel = "Operador"
@@ -647,9 +647,9 @@ Public Class Auditoria
 
         usuario = funcion.Descripcion_Tabla("DESUSUARIO", "USUARIO", "CODUSUARIO", codUsuario, codEmpresa)
         Dim cnivel As String = funcion.Descripcion_Tabla("NIVELCUENTA", "USUARIO", "CODUSUARIO", codUsuario, codEmpresa)
-        If cnivel = CStr(1) Then
+        If cnivel = "1" Then
             nivel = "Administrador"
-        ElseIf cnivel = CStr(2) Then
+        ElseIf cnivel = "2" Then
             nivel = "Supervisor"
         Else
             nivel = "Operador"
@@ -678,9 +678,9 @@ Public Class Auditoria
         ser.Abrir(cnn)
         usuario = funcion.Descripcion_Tabla("DESUSUARIO", "USUARIO", "CODUSUARIO", codUsuario, codEmpresa)
         Dim cnivel As String = funcion.Descripcion_Tabla("NIVELCUENTA", "USUARIO", "CODUSUARIO", codUsuario, codEmpresa)
-        If cnivel = CStr(1) Then
+        If cnivel = "1" Then
             nivel = "Administrador"
-        ElseIf cnivel = CStr(2) Then
+        ElseIf cnivel = "2" Then
             nivel = "Supervisor"
         Else
             nivel = "Operador"
