@@ -80,7 +80,6 @@ Public Class Backup
         ser.Abrir(sqlc)
         Dim DataBase As String
         DataBase = sqlc.Database
-        Dim Files(0) As String
 
 
         sql = ""

@@ -209,7 +209,6 @@ Public Class Auditoria
 
         Dim ds As New DataSet
         ser.Abrir(Me.sqlc)
-        da = New SqlDataAdapter
         sql = ""
         sql = "SELECT DISTINCT TABLA AS ARCHIVO, TABLA AS VALOR FROM AUDITORIATABLAS"
 
@@ -232,7 +231,6 @@ Public Class Auditoria
 
         Dim ds As New DataSet
         ser.Abrir(Me.sqlc)
-        da = New SqlDataAdapter
         sql = ""
         sql = "SELECT DISTINCT MOVIMIENTO AS ARCHIVO, MOVIMIENTO AS VALOR FROM AUDITORIAMOVIMIENTOS"
 
@@ -691,7 +689,6 @@ Public Class Auditoria
             sistema & " ) VALUES(@CODIGO, " & codEmpresa & ", @SISTEMAS, @FECHA, @USUARIO," & _
             " @NIVEL, @IP,@MAC, '1')"
         cmd = New SqlCommand(sql, cnn)
-        cmd.CommandText = sql
         cmd.Parameters.AddWithValue("@SISTEMAS", If(sistemas, ""))
         cmd.Parameters.AddWithValue("@FECHA", If(fecha, ""))
         cmd.Parameters.AddWithValue("@USUARIO", If(usuario, ""))
